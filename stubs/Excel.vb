@@ -27,10 +27,14 @@ Namespace Microsoft.Office.Interop.Excel
         Friend ReadOnly Book As IWorkbook
         Private ReadOnly Path As String
         Private ReadOnly Styles As New Dictionary(Of String, ICellStyle)
+        ''' <summary>Evaluates formula cells; its cached results are dropped once a value or formula is set.</summary>
+        Friend ReadOnly Evaluator As IFormulaEvaluator
+        Friend Changed As Boolean
 
         Friend Sub New(book As IWorkbook, path As String)
             Me.Book = book
             Me.Path = path
+            Evaluator = book.GetCreationHelper().CreateFormulaEvaluator()
         End Sub
 
         Public ReadOnly Property Worksheets(Index As Object) As Worksheet
@@ -248,9 +252,9 @@ Namespace Microsoft.Office.Interop.Excel
                 If c Is Nothing Then Return Nothing
                 Dim type = c.CellType
                 If type = CellType.Formula Then
-                    Dim evaluator = WS.Book.Book.GetCreationHelper().CreateFormulaEvaluator()
-                    evaluator.ClearAllCachedResultValues()
-                    Dim result = evaluator.Evaluate(c)
+                    If WS.Book.Changed Then WS.Book.Evaluator.ClearAllCachedResultValues()
+                    WS.Book.Changed = False
+                    Dim result = WS.Book.Evaluator.Evaluate(c)
                     Select Case result.CellType
                         Case CellType.Numeric : Return NumberOf(c, result.NumberValue)
                         Case CellType.String : Return result.StringValue
@@ -269,6 +273,7 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
             Set(value As Object)
                 Dim c = Cell(True)
+                WS.Book.Changed = True
                 ' A value set on a formula cell replaces the formula, not only its cached result.
                 If c.CellType = CellType.Formula Then c.SetBlank()
                 If value Is Nothing OrElse TypeOf value Is String AndAlso CStr(value) = "" Then
@@ -305,6 +310,7 @@ Namespace Microsoft.Office.Interop.Excel
             Set(value As String)
                 If value IsNot Nothing AndAlso value.StartsWith("=") Then
                     Cell(True).SetCellFormula(value.Substring(1))
+                    WS.Book.Changed = True
                 Else
                     Me.Value = value
                 End If
