@@ -200,19 +200,17 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
+        ''' <summary>The number of columns of a column range, else of rows.</summary>
         Public ReadOnly Property Count As Integer
             Get
-                Select Case Kind
-                    Case "R"c : Return Bottom - Top + 1
-                    Case "K"c : Return Right - Left + 1
-                    Case Else : Return (Bottom - Top + 1) * (Right - Left + 1)
-                End Select
+                Return If(Kind = "K"c, Right - Left + 1, Bottom - Top + 1)
             End Get
         End Property
 
+        ''' <summary>Row after row for a row range, as the form walks it.</summary>
         Public Iterator Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             For n = 1 To Count
-                Yield Item(n, If(Kind = "C"c, 1, Nothing))
+                Yield Item(n)
             Next
         End Function
 

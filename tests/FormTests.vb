@@ -63,7 +63,11 @@ Public Class FormTests
         Return file
     End Function
 
-    ''' <summary>The five tickets the job tests share; see each row's comment.</summary>
+    ''' <summary>
+    ''' The tickets the job tests share: T1 complete; T2 cancelled with a placeholder application name;
+    ''' T3 with blank application, environment and WIP end and an Infrastructure Event group; T4 missing
+    ''' both SLAs; T5 assigned and open, with no finish date.
+    ''' </summary>
     Private Function MonthlyExport() As String
         Return MakeWorkbook("export.xlsx", {
             Ticket("T1"),
