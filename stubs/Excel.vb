@@ -357,7 +357,7 @@ Namespace Microsoft.Office.Interop.Excel
             Get
                 Dim c = Cell(False)
                 If c Is Nothing OrElse c.CellComment Is Nothing Then Return Nothing
-                Return New Comment(Me)
+                Return New Comment(c.CellComment, WS.Book.Book)
             End Get
         End Property
 
@@ -370,15 +370,7 @@ Namespace Microsoft.Office.Interop.Excel
             anchor.Col2 = Left + 3
             anchor.Row2 = Top + 3
             c.CellComment = drawing.CreateCellComment(anchor)
-            Return New Comment(Me)
-        End Function
-
-        Friend Function CellComment() As IComment
-            Return Cell(False).CellComment
-        End Function
-
-        Friend Function Book() As IWorkbook
-            Return WS.Book.Book
+            Return New Comment(c.CellComment, WS.Book.Book)
         End Function
     End Class
 
@@ -401,16 +393,17 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Comment
-        Private ReadOnly Owner As Range
+        Private ReadOnly Note As IComment
+        Private ReadOnly Book As IWorkbook
 
-        Friend Sub New(owner As Range)
-            Me.Owner = owner
+        Friend Sub New(note As IComment, book As IWorkbook)
+            Me.Note = note
+            Me.Book = book
         End Sub
 
         Public Function Text(Optional Value As Object = Nothing) As String
-            Dim note = Owner.CellComment()
-            If Value IsNot Nothing Then note.String = Owner.Book().GetCreationHelper().CreateRichTextString(CStr(Value))
-            Return If(note.String Is Nothing, "", note.String.String)
+            If Value IsNot Nothing Then Note.String = Book.GetCreationHelper().CreateRichTextString(CStr(Value))
+            Return If(Note.String Is Nothing, "", Note.String.String)
         End Function
     End Class
 
