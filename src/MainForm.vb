@@ -56,18 +56,33 @@ Public Class MainForm
                 ' The mail subject starts with the file name up to its first dot. For example,
                 ' tickets.v2.xlsx gives "tickets".
                 Subject = Fileinf.Name.Split(".")(0)
-                ' The path is cut at its first dot. For example, C:\data\export.xlsx becomes
-                ' C:\data\export_updated.xls.
-                dst = src.Split(".")(0) & "_updated" & ".xls"
+                ' The copy sits beside the source, named from that same part. For example,
+                ' C:\data.v1\export.xlsx becomes C:\data.v1\export_updated.xls.
+                dst = IO.Path.Combine(Fileinf.DirectoryName, Subject & "_updated" & ".xls")
                 ' An existing copy is reused, not overwritten. Together with the empty-cell
                 ' checks, this lets a rerun keep earlier edits.
                 If Not IO.File.Exists(dst) Then
                     System.IO.File.Copy(src, dst)
                 End If
                 StartTime = Now
+                ' Each file starts from row 2 with empty counters and report, and the timer that
+                ' stopped after the last file runs again.
+                I = 2
+                _AppsNameBlankCount = 0
+                _QuabetecAssignedTimeBlankCount = 0
+                _WIPBalankcount = 0
+                _EnvBlankCount = 0
+                _ResponseSLAMissCount = 0
+                _ResolutionSLAMissCount = 0
+                _FinishDateTimeCount = 0
+                _CancelledTicketCont = 0
+                Report = String.Empty
+                Timer1.Start()
                 Me.Cursor = Cursors.WaitCursor
                 threadobj = New System.Threading.Thread(AddressOf ProcessData)
                 threadobj.Start()
+            Else
+                Me.Cursor = Cursors.Arrow
             End If
 
         Catch ex As Exception
@@ -678,9 +693,9 @@ Public Class MainForm
             DispName = "MyAttachment"
             AttachLen = MailItem.Body.Length + 1
             Dim Position As Integer = 1
-            ' From here on, dst points at the zip, or at the workbook if zipping failed.
-            dst = ZipFiles()
-            Dim Attachment As Outlook.Attachment = MailItem.Attachments.Add(dst, Position, AttachLen, DispName)
+            ' This is the zip, or the workbook if zipping failed. dst stays the workbook.
+            Dim Zipped As String = ZipFiles()
+            Dim Attachment As Outlook.Attachment = MailItem.Attachments.Add(Zipped, Position, AttachLen, DispName)
             MailItem.Subject = Subject + " : " + Now.Date.ToString("dd/MM/yyyy")
             Dim Recipients As Outlook.Recipients = MailItem.Recipients
             Dim Recipient As Outlook.Recipient = Recipients.Add(MailtoTextBox.Text)
@@ -697,20 +712,21 @@ Public Class MainForm
     End Sub
 #Region "Zipping it"
     ''' <summary>
-    ''' This writes a zip next to the workbook, named from the path up to its first dot, and
-    ''' replaces any older zip. The packaging API also adds a [Content_Types].xml entry next to the
-    ''' workbook.
+    ''' This writes a zip next to the workbook, named as the workbook with .zip in place of .xls,
+    ''' and replaces any older zip. The packaging API also adds a [Content_Types].xml entry next to
+    ''' the workbook.
     ''' </summary>
     Private Function ZipFiles() As String
+        Dim target As System.IO.Packaging.ZipPackage = Nothing
         Try
             Dim compressedFileDirectoryInfo As String = dst
 
-            If IO.File.Exists(dst.Split(".")(0) + ".zip") Then
-                IO.File.Delete(dst.Split(".")(0) + ".zip")
+            If IO.File.Exists(IO.Path.ChangeExtension(dst, ".zip")) Then
+                IO.File.Delete(IO.Path.ChangeExtension(dst, ".zip"))
             End If
 
 
-            Dim target As System.IO.Packaging.ZipPackage = DirectCast(System.IO.Packaging.Package.Open(dst.Split(".")(0) & ".zip", IO.FileMode.Create), System.IO.Packaging.ZipPackage)
+            target = DirectCast(System.IO.Packaging.Package.Open(IO.Path.ChangeExtension(dst, ".zip"), IO.FileMode.Create), System.IO.Packaging.ZipPackage)
             Dim filebyte As Byte() = IO.File.ReadAllBytes(compressedFileDirectoryInfo)
             Dim uriFile As Uri = System.IO.Packaging.PackUriHelper.CreatePartUri(New Uri(IO.Path.GetFileName(compressedFileDirectoryInfo), UriKind.Relative))
             Dim zippart As System.IO.Packaging.PackagePart = target.CreatePart(uriFile, System.Net.Mime.MediaTypeNames.Application.Zip, System.IO.Packaging.CompressionOption.Maximum)
@@ -721,11 +737,14 @@ Public Class MainForm
             ' The part's data is written out only when the package closes, so the path is returned
             ' after Close.
             target.Close()
-            Return dst.Split(".")(0) & ".zip"
+            Return IO.Path.ChangeExtension(dst, ".zip")
 
         Catch ex As Exception
             ' On failure the workbook path comes back instead, so the mail still goes out with the
-            ' unzipped file attached.
+            ' unzipped file attached. An opened package is closed so the zip is not left locked.
+            If target IsNot Nothing Then
+                target.Close()
+            End If
             Return dst
 
         End Try

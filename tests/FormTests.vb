@@ -10,7 +10,8 @@ Imports NPOI.XSSF.UserModel
 ''' <summary>The jobs of the main window, each run through the form's own handlers as a user runs them.</summary>
 Public Class FormTests
     Private Shared ReadOnly Day As New Date(2024, 3, 4)
-    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "msexcell_" & Guid.NewGuid().ToString("N"))
+    ''' <summary>A folder whose name holds a dot: the copy and the zip are still made in it.</summary>
+    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "msexcell." & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
         Directory.CreateDirectory(Folder)
@@ -196,6 +197,12 @@ Public Class FormTests
             Assert.Equal("5 Records are processed...!!!", Find(Of Label)(form, "Label3").Text)
             Assert.StartsWith("Completed in :0", Find(Of Label)(form, "Label2").Text)
             Assert.Equal("Get Report", Find(Of Button)(form, "CloseMeButton").Text)
+            ' A second file in the same window is processed from its first row, with counts of its own.
+            LoadFile(form, MakeWorkbook("second.xlsx", {Ticket("S1", "S", Nothing)}))
+            WaitFor(Function() Find(Of Label)(form, "Label3").Text = "1 Records are processed...!!!")
+            Find(Of Button)(form, "CloseMeButton").PerformClick()
+            Assert.Equal("We have 1 tickets which are open in our queue, want to know the status of all." & vbNewLine,
+                         Find(Of RichTextBox)(form, "ReportRichTextBox").Text)
         End Using
     End Sub
 
@@ -232,12 +239,19 @@ Public Class FormTests
             send.PerformClick()
             Assert.Empty(Directory.GetFiles(outbox).Except(before))
             Find(Of TextBox)(form, "MailtoTextBox").Text = "lead@example.com"
-            Assert.Equal("Sucess", Answer(AddressOf send.PerformClick, Sub(box) box.Close()))
-            Dim eml = IO.File.ReadAllText(Directory.GetFiles(outbox).Except(before).Single())
-            Assert.Contains("To: lead@example.com", eml)
-            Assert.Contains("Subject: export : " & Now.ToString("dd/MM/yyyy"), eml)
-            Assert.Contains("We have 1 tickets which are open in our queue", eml)
-            Assert.Contains("export_updated.zip", eml)
+            ' A second click mails the copy again.
+            For Each click In {1, 2}
+                Assert.Equal("Sucess", Answer(AddressOf send.PerformClick, Sub(box) box.Close()))
+            Next
+            Dim mails = Directory.GetFiles(outbox).Except(before)
+            Assert.Equal(2, mails.Count())
+            For Each mail In mails
+                Dim eml = IO.File.ReadAllText(mail)
+                Assert.Contains("To: lead@example.com", eml)
+                Assert.Contains("Subject: export : " & Now.ToString("dd/MM/yyyy"), eml)
+                Assert.Contains("We have 1 tickets which are open in our queue", eml)
+                Assert.Contains("export_updated.zip", eml)
+            Next
             Using zip = IO.Packaging.Package.Open(New FileStream(Path.Combine(Folder, "export_updated.zip"), FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
                 Assert.True(zip.PartExists(New Uri("/export_updated.xls", UriKind.Relative)))
             End Using
