@@ -125,13 +125,13 @@ Public Class MainForm
         Dim col_formula_PseudoSubApplicationName As Integer = WS.Columns("G").column
         Dim col_formula_formula_Responsetime_OHsla As Integer = WS.Columns("BA").Column
         Dim col_formula_AssignmentGroup As Integer = WS.Columns("N").Column
-        Dim col_formula_Priority As Integer = WS.Columns("T").Column
-        Dim col_formula_Status As Integer = WS.Columns("U").Column
+        Dim col_formula_QuabetecAssignedDateTime As Integer = WS.Columns("T").Column
+        Dim col_formula_WIPEndDateTime As Integer = WS.Columns("U").Column
         Dim col_formula_ResolvedDateTime As Integer = WS.Columns("V").Column
-        Dim col_formula_QuabetecAssignmentGroup As Integer = WS.Columns("P").Column
+        Dim col_formula_Status As Integer = WS.Columns("P").Column
         Dim col_formula_DevOpscm As Integer = WS.Columns("J").Column
         Dim col_formula_pseudoDataCenter As Integer = WS.Columns("I").Column
-        Dim col_formula_ReportedBy As Integer = WS.Columns("R").Column
+        Dim col_formula_ReportedDateTime As Integer = WS.Columns("R").Column
         Dim col_formula_FinishDateTime As Integer = WS.Columns("S").Column
         Dim col_formula_DurationInWIP As Integer = WS.Columns("X").Column
         Dim col_formula_DurationActual As Integer = WS.Columns("Y").Column
@@ -152,7 +152,7 @@ Public Class MainForm
         Dim col_formula_Pseudo_DurationInWIP As Integer = WS.Columns("AV").Column
         Dim col_formula_Pseudo_DurationActual As Integer = WS.Columns("AW").Column
         Dim col_formula_Pseudo_DurationOnHold As Integer = WS.Columns("AX").Column
-        Dim col_formula_Pseudo_ReportedBy As Integer = WS.Columns("AS").Column
+        Dim col_formula_Pseudo_ReportedDateTime As Integer = WS.Columns("AS").Column
         Dim col_formula_Pseudo_FinishDateTime As Integer = WS.Columns("AT").Column
         Dim col_formula_ResponseSLA As Integer = WS.Columns("AF").Column
 
@@ -198,15 +198,15 @@ Public Class MainForm
                 _FinishDateTimeCount = _FinishDateTimeCount + 1
             End If
             ' Cancelled rows are painted Green in full but still go through every later step.
-            If WS.Cells(I, col_formula_QuabetecAssignmentGroup).Value = "Cancelled" Then
-                WS.Cells(I, col_formula_QuabetecAssignmentGroup).Interior.Color = (Green)
+            If WS.Cells(I, col_formula_Status).Value = "Cancelled" Then
+                WS.Cells(I, col_formula_Status).Interior.Color = (Green)
                 WS.Rows(I).Interior.Color = (Green)
                 _CancelledTicketCont = _CancelledTicketCont + 1
             End If
             ' This counter is reported as a blank assigned datetime. T is also the start time for
             ' the duration formulas below.
-            If WS.Cells(I, col_formula_Priority).Value Is Nothing Then
-                WS.Cells(I, col_formula_Priority).Interior.Color = (Yellow)
+            If WS.Cells(I, col_formula_QuabetecAssignedDateTime).Value Is Nothing Then
+                WS.Cells(I, col_formula_QuabetecAssignedDateTime).Interior.Color = (Yellow)
                 ' This reads back the whole row's fill, so the count depends on the row colouring
                 ' done earlier in this same pass (Aqua for older months, Green for cancelled).
                 ' Moving those colouring steps below the counters changes every count that uses
@@ -217,8 +217,8 @@ Public Class MainForm
             End If
             ' U is the end time used by the WIP formulas. A blank U is what the report counts as
             ' blank WIP.
-            If WS.Cells(I, col_formula_Status).Value Is Nothing Then
-                WS.Cells(I, col_formula_Status).Interior.Color = (Yellow)
+            If WS.Cells(I, col_formula_WIPEndDateTime).Value Is Nothing Then
+                WS.Cells(I, col_formula_WIPEndDateTime).Interior.Color = (Yellow)
                 If Not WS.Rows(I).Interior.Color = 16776960.0 Then
                     _WIPBalankcount = _WIPBalankcount + 1
                 End If
@@ -378,10 +378,10 @@ Public Class MainForm
                 WS.Cells(I, col_formula_Response_time_OHSLAmiss).Formula = formulaText
                 WS.Cells(I, col_formula_Response_time_OHSLAmiss).NumberFormat = WS.Cells(2, col_formula_Response_time_OHSLAmiss).NumberFormat
             End If
-            If WS.Cells(I, col_formula_Pseudo_ReportedBy).Formula = String.Empty Then
+            If WS.Cells(I, col_formula_Pseudo_ReportedDateTime).Formula = String.Empty Then
                 formulaText = "=R" + I.ToString() + ""
-                WS.Cells(I, col_formula_Pseudo_ReportedBy).Formula = formulaText
-                WS.Cells(I, col_formula_Pseudo_ReportedBy).NumberFormat = WS.Cells(2, col_formula_Pseudo_ReportedBy).NumberFormat
+                WS.Cells(I, col_formula_Pseudo_ReportedDateTime).Formula = formulaText
+                WS.Cells(I, col_formula_Pseudo_ReportedDateTime).NumberFormat = WS.Cells(2, col_formula_Pseudo_ReportedDateTime).NumberFormat
             End If
             If WS.Cells(I, col_formula_Pseudo_FinishDateTime).Formula = String.Empty Then
                 formulaText = "=S" + I.ToString() + ""
@@ -500,29 +500,29 @@ Public Class MainForm
                     WS.Cells(I, col_formula_ResolutionSLAMiss).Interior.Color = (Red)
                 End If
             End If
-            Dim PsudoAssignmentGroup As String = ""
+            Dim Category As String = ""
             ' The substring tests run in sequence and a later match overwrites an earlier one. For
             ' example, "Release req" ends as "Release and Deployment".
             If Not WS.Cells(I, col_formula_DevOpscm).Value Is Nothing Then
-                PsudoAssignmentGroup = WS.Cells(I, col_formula_DevOpscm).Value
-                If PsudoAssignmentGroup.Contains("Application Requests") Or PsudoAssignmentGroup.Contains("Application Issues") Or PsudoAssignmentGroup.Contains("Account Administration") Or PsudoAssignmentGroup.Contains("Database") Or PsudoAssignmentGroup.Contains("Release and Deployment") Or PsudoAssignmentGroup.Contains("Infrastructure") Then
+                Category = WS.Cells(I, col_formula_DevOpscm).Value
+                If Category.Contains("Application Requests") Or Category.Contains("Application Issues") Or Category.Contains("Account Administration") Or Category.Contains("Database") Or Category.Contains("Release and Deployment") Or Category.Contains("Infrastructure") Then
                 Else
-                    If PsudoAssignmentGroup.Contains("Rq") Or PsudoAssignmentGroup.Contains("Req") Or PsudoAssignmentGroup.Contains("req") Then
+                    If Category.Contains("Rq") Or Category.Contains("Req") Or Category.Contains("req") Then
                         WS.Cells(I, col_formula_DevOpscm).Value = "Application Requests"
                     End If
-                    If PsudoAssignmentGroup.Contains("Ap") Or PsudoAssignmentGroup.Contains("Is") Or PsudoAssignmentGroup.Contains("ap") Or PsudoAssignmentGroup.Contains("is") Or PsudoAssignmentGroup.Contains("res") Or PsudoAssignmentGroup.Contains("Res") Then
+                    If Category.Contains("Ap") Or Category.Contains("Is") Or Category.Contains("ap") Or Category.Contains("is") Or Category.Contains("res") Or Category.Contains("Res") Then
                         WS.Cells(I, col_formula_DevOpscm).Value = "Application Issues"
                     End If
-                    If PsudoAssignmentGroup.Contains("Ac") Or PsudoAssignmentGroup.Contains("Ad") Or PsudoAssignmentGroup.Contains("ac") Then
+                    If Category.Contains("Ac") Or Category.Contains("Ad") Or Category.Contains("ac") Then
                         WS.Cells(I, col_formula_DevOpscm).Value = "Account Administration"
                     End If
-                    If PsudoAssignmentGroup.Contains("Dat") Or PsudoAssignmentGroup.Contains("Dt") Or PsudoAssignmentGroup.Contains("dat") Or PsudoAssignmentGroup.Contains("dt") Then
+                    If Category.Contains("Dat") Or Category.Contains("Dt") Or Category.Contains("dat") Or Category.Contains("dt") Then
                         WS.Cells(I, col_formula_DevOpscm).Value = "Database"
                     End If
-                    If PsudoAssignmentGroup.Contains("Rel") Or PsudoAssignmentGroup.Contains("Dep") Or PsudoAssignmentGroup.Contains("Buil") Or PsudoAssignmentGroup.Contains("buil") Or PsudoAssignmentGroup.Contains("rel") Then
+                    If Category.Contains("Rel") Or Category.Contains("Dep") Or Category.Contains("Buil") Or Category.Contains("buil") Or Category.Contains("rel") Then
                         WS.Cells(I, col_formula_DevOpscm).Value = "Release and Deployment"
                     End If
-                    If PsudoAssignmentGroup.Contains("Inf") Or PsudoAssignmentGroup.Contains("ure") Then
+                    If Category.Contains("Inf") Or Category.Contains("ure") Then
                         WS.Cells(I, col_formula_DevOpscm).Value = "Infrastructure"
                     End If
                 End If
@@ -542,8 +542,8 @@ Public Class MainForm
             End If
             ' This runs after the AO highlight checks, so the 0 written here is not coloured in
             ' this pass. Clearing AQ keeps these rows out of the resolution miss count below.
-            If (WS.Cells(I, col_formula_QuabetecAssignmentGroup).Value = "Assigned") Or (WS.Cells(I, col_formula_QuabetecAssignmentGroup).Value = "Pending") Then
-                WS.Cells(I, col_formula_QuabetecAssignmentGroup).Interior.Color = (Yellow)
+            If (WS.Cells(I, col_formula_Status).Value = "Assigned") Or (WS.Cells(I, col_formula_Status).Value = "Pending") Then
+                WS.Cells(I, col_formula_Status).Interior.Color = (Yellow)
                 WS.Cells(I, col_formula_ResolutionSLAMiss).Value = 0
                 WS.Cells(I, col_formula_ResolutionMissDetail).Value = String.Empty
             End If
