@@ -115,15 +115,15 @@ Public Class MainForm
         WS.Columns.EntireColumn.AutoFit()
         ' These column indexes must stay in step with the letters written inside the formula
         ' texts.
-        Dim col_formula_PseudoApplicationName As Integer = WS.Columns("AE").Column
+        Dim col_formula_ResponseMinutes As Integer = WS.Columns("AE").Column
         Dim col_formula_Responsetime As Integer = WS.Columns("AG").Column
-        Dim col_formula_ResolutionSLAMiss As Integer = WS.Columns("AO").Column
+        Dim col_formula_ResolutionMinutes As Integer = WS.Columns("AO").Column
         Dim col_formula_ManualChangeMadeForSLA As Integer = WS.Columns("AP").Column
         Dim col_formula_ResolutionMissDetail As Integer = WS.Columns("AQ").Column
-        Dim col_formula_Interfacename As Integer = WS.Columns("AY").Column
+        Dim col_formula_ReportedToFinishMinutes As Integer = WS.Columns("AY").Column
         Dim col_formula_Casetype As Integer = WS.Columns("W").Column
         Dim col_formula_PseudoSubApplicationName As Integer = WS.Columns("G").column
-        Dim col_formula_formula_Responsetime_OHsla As Integer = WS.Columns("BA").Column
+        Dim col_formula_Responsetime_OHsla As Integer = WS.Columns("BA").Column
         Dim col_formula_AssignmentGroup As Integer = WS.Columns("N").Column
         Dim col_formula_QuabetecAssignedDateTime As Integer = WS.Columns("T").Column
         Dim col_formula_WIPEndDateTime As Integer = WS.Columns("U").Column
@@ -156,12 +156,12 @@ Public Class MainForm
         Dim col_formula_Pseudo_FinishDateTime As Integer = WS.Columns("AT").Column
         Dim col_formula_ResponseSLA As Integer = WS.Columns("AF").Column
 
-        Dim formulaText_PseudoApplicationName As String = ""
+        Dim formulaText_ResponseMinutes As String = ""
         Dim formulaText_Responsetime As String = ""
-        Dim formulaText_ResolutionSLAMiss As String = ""
+        Dim formulaText_ResolutionMinutes As String = ""
         Dim formulaText_ManualChangeMadeForSLA As String = ""
         Dim formulaText_ResolutionMissDetail As String = ""
-        Dim formulaText_Interfacename As String = ""
+        Dim formulaText_ReportedToFinishMinutes As String = ""
         ' The month scan starts from this row, and the progress label shows it as the total.
         rownumber = WS.UsedRange.Rows.Count() - 1
         Dim dtNow As DateTime
@@ -414,23 +414,23 @@ Public Class MainForm
             End If
 
 
-            If WS.Cells(I, col_formula_PseudoApplicationName).Formula = String.Empty Then
+            If WS.Cells(I, col_formula_ResponseMinutes).Formula = String.Empty Then
                 ' AE chooses its source by the case type in W. Because W was just forced to 24X7,
                 ' every processed row uses MAX(0,AC).
-                formulaText_PseudoApplicationName = "=IF($W" + I.ToString() + "=""24X7""" + ",MAX(0,AC" + I.ToString() + "),IF($W" + I.ToString() + "=""24X5""" + ",MAX(AD" + I.ToString() + ",0),AB" + I.ToString() + "))"
-                WS.Cells(I, col_formula_PseudoApplicationName).Formula = formulaText_PseudoApplicationName
-                WS.Cells(I, col_formula_PseudoApplicationName).NumberFormat = WS.Cells(2, col_formula_PseudoApplicationName).NumberFormat
+                formulaText_ResponseMinutes = "=IF($W" + I.ToString() + "=""24X7""" + ",MAX(0,AC" + I.ToString() + "),IF($W" + I.ToString() + "=""24X5""" + ",MAX(AD" + I.ToString() + ",0),AB" + I.ToString() + "))"
+                WS.Cells(I, col_formula_ResponseMinutes).Formula = formulaText_ResponseMinutes
+                WS.Cells(I, col_formula_ResponseMinutes).NumberFormat = WS.Cells(2, col_formula_ResponseMinutes).NumberFormat
             End If
             If WS.Cells(I, col_formula_Responsetime).Formula = String.Empty Then
                 formulaText_Responsetime = "=IF(AE" + I.ToString() + ">AF" + I.ToString() + ",""No"",""Yes"")"
                 WS.Cells(I, col_formula_Responsetime).Formula = formulaText_Responsetime
                 WS.Cells(I, col_formula_Responsetime).NumberFormat = WS.Cells(2, col_formula_Responsetime).NumberFormat
             End If
-            If WS.Cells(I, col_formula_ResolutionSLAMiss).Formula = String.Empty Then
+            If WS.Cells(I, col_formula_ResolutionMinutes).Formula = String.Empty Then
                 ' BD is never written here. A blank BD counts as 0 in Excel arithmetic.
-                formulaText_ResolutionSLAMiss = "=IF($W" + I.ToString() + "=""24X7""" + ",MAX(0,AN" + I.ToString() + "),IF($W" + I.ToString() + "=""24X5""" + ",MAX(AM" + I.ToString() + ",0),AL" + I.ToString() + "))-BD" + I.ToString()
-                WS.Cells(I, col_formula_ResolutionSLAMiss).Formula = formulaText_ResolutionSLAMiss
-                WS.Cells(I, col_formula_ResolutionSLAMiss).NumberFormat = WS.Cells(2, col_formula_ResolutionSLAMiss).NumberFormat
+                formulaText_ResolutionMinutes = "=IF($W" + I.ToString() + "=""24X7""" + ",MAX(0,AN" + I.ToString() + "),IF($W" + I.ToString() + "=""24X5""" + ",MAX(AM" + I.ToString() + ",0),AL" + I.ToString() + "))-BD" + I.ToString()
+                WS.Cells(I, col_formula_ResolutionMinutes).Formula = formulaText_ResolutionMinutes
+                WS.Cells(I, col_formula_ResolutionMinutes).NumberFormat = WS.Cells(2, col_formula_ResolutionMinutes).NumberFormat
             End If
             If WS.Cells(I, col_formula_ManualChangeMadeForSLA).Formula = String.Empty Then
                 ' Any M other than exactly "Low", including a blank M, gets 240.
@@ -443,13 +443,13 @@ Public Class MainForm
                 WS.Cells(I, col_formula_ResolutionMissDetail).Formula = formulaText_ResolutionMissDetail
                 WS.Cells(I, col_formula_ResolutionMissDetail).NumberFormat = WS.Cells(2, col_formula_ResolutionMissDetail).NumberFormat
             End If
-            If WS.Cells(I, col_formula_Interfacename).Formula = String.Empty Then
+            If WS.Cells(I, col_formula_ReportedToFinishMinutes).Formula = String.Empty Then
                 ' When AR is 1, this is the same-day gap AX-AW. Otherwise it adds 1440 per middle
                 ' day plus the rest of the first day and the elapsed part of the last day. For
                 ' example, AR=3, AW=600 and AX=120 give 1440 + 960 = 2400.
-                formulaText_Interfacename = "=IF(AR" + I.ToString() + "<>1,(1440*(AR" + I.ToString() + "-2))+(1440-AW" + I.ToString() + "+AX" + I.ToString() + "),AX" + I.ToString() + "-AW" + I.ToString() + ")"
-                WS.Cells(I, col_formula_Interfacename).Formula = formulaText_Interfacename
-                WS.Cells(I, col_formula_Interfacename).NumberFormat = WS.Cells(2, col_formula_Interfacename).NumberFormat
+                formulaText_ReportedToFinishMinutes = "=IF(AR" + I.ToString() + "<>1,(1440*(AR" + I.ToString() + "-2))+(1440-AW" + I.ToString() + "+AX" + I.ToString() + "),AX" + I.ToString() + "-AW" + I.ToString() + ")"
+                WS.Cells(I, col_formula_ReportedToFinishMinutes).Formula = formulaText_ReportedToFinishMinutes
+                WS.Cells(I, col_formula_ReportedToFinishMinutes).NumberFormat = WS.Cells(2, col_formula_ReportedToFinishMinutes).NumberFormat
             End If
             ' Only the four exact values pass. Any other value is highlighted but not counted,
             ' while a blank is both highlighted and counted.
@@ -469,35 +469,35 @@ Public Class MainForm
             End If
             ' Value here is the result of the formula written just above. Reading it relies on
             ' Excel calculating automatically while the workbook is open.
-            If Not WS.Cells(I, col_formula_PseudoApplicationName).Value Is Nothing Then
-                If WS.Cells(I, col_formula_PseudoApplicationName).Value > 100 Then
-                    WS.Cells(I, col_formula_PseudoApplicationName).Interior.Color = (Red)
-                    CellRange = WS.Cells(I, col_formula_PseudoApplicationName)
+            If Not WS.Cells(I, col_formula_ResponseMinutes).Value Is Nothing Then
+                If WS.Cells(I, col_formula_ResponseMinutes).Value > 100 Then
+                    WS.Cells(I, col_formula_ResponseMinutes).Interior.Color = (Red)
+                    CellRange = WS.Cells(I, col_formula_ResponseMinutes)
                     If CellRange.Comment Is Nothing Then
                         CellRange.AddComment().Text("Get Reason for this Odd value")
                     End If
-                ElseIf WS.Cells(I, col_formula_PseudoApplicationName).Value = 0 Then
-                    WS.Cells(I, col_formula_PseudoApplicationName).Interior.Color = (Yellow)
+                ElseIf WS.Cells(I, col_formula_ResponseMinutes).Value = 0 Then
+                    WS.Cells(I, col_formula_ResponseMinutes).Interior.Color = (Yellow)
                 End If
             End If
-            If Not WS.Cells(I, col_formula_ResolutionSLAMiss).Value Is Nothing Then
+            If Not WS.Cells(I, col_formula_ResolutionMinutes).Value Is Nothing Then
                 ' Above 500 is Tomato and exactly 0 is Yellow. The check below then paints
                 ' negative values Red, so the three cases never overlap.
-                If WS.Cells(I, col_formula_ResolutionSLAMiss).Value > 500 Then
-                    WS.Cells(I, col_formula_ResolutionSLAMiss).Interior.Color = (Tomato)
-                    CellRange = WS.Cells(I, col_formula_ResolutionSLAMiss)
+                If WS.Cells(I, col_formula_ResolutionMinutes).Value > 500 Then
+                    WS.Cells(I, col_formula_ResolutionMinutes).Interior.Color = (Tomato)
+                    CellRange = WS.Cells(I, col_formula_ResolutionMinutes)
                     If CellRange.Comment Is Nothing Then
                         CellRange.AddComment().Text("Get Reason for this Odd value")
                     End If
 
-                ElseIf WS.Cells(I, col_formula_ResolutionSLAMiss).Value = 0 Then
-                    WS.Cells(I, col_formula_ResolutionSLAMiss).Interior.Color = (Yellow)
+                ElseIf WS.Cells(I, col_formula_ResolutionMinutes).Value = 0 Then
+                    WS.Cells(I, col_formula_ResolutionMinutes).Interior.Color = (Yellow)
                 End If
 
             End If
-            If Not WS.Cells(I, col_formula_ResolutionSLAMiss).Value Is Nothing Then
-                If WS.Cells(I, col_formula_ResolutionSLAMiss).Value < 0 Then
-                    WS.Cells(I, col_formula_ResolutionSLAMiss).Interior.Color = (Red)
+            If Not WS.Cells(I, col_formula_ResolutionMinutes).Value Is Nothing Then
+                If WS.Cells(I, col_formula_ResolutionMinutes).Value < 0 Then
+                    WS.Cells(I, col_formula_ResolutionMinutes).Interior.Color = (Red)
                 End If
             End If
             Dim Category As String = ""
@@ -544,7 +544,7 @@ Public Class MainForm
             ' this pass. Clearing AQ keeps these rows out of the resolution miss count below.
             If (WS.Cells(I, col_formula_Status).Value = "Assigned") Or (WS.Cells(I, col_formula_Status).Value = "Pending") Then
                 WS.Cells(I, col_formula_Status).Interior.Color = (Yellow)
-                WS.Cells(I, col_formula_ResolutionSLAMiss).Value = 0
+                WS.Cells(I, col_formula_ResolutionMinutes).Value = 0
                 WS.Cells(I, col_formula_ResolutionMissDetail).Value = String.Empty
             End If
             If Not WS.Cells(I, col_formula_Responsetime).Value Is Nothing Then
