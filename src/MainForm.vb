@@ -164,7 +164,7 @@ Public Class MainForm
         Dim formulaText_ReportedToFinishMinutes As String = ""
         ' The month scan starts from this row, and the progress label shows it as the total.
         rownumber = WS.UsedRange.Rows.Count() - 1
-        Dim dtNow As DateTime
+        Dim finishDate As DateTime
         Dim Monthloop As Integer
         Dim monthRow As Integer
         ' This finds the reference month. It walks up from the last counted row, stops at the
@@ -172,8 +172,8 @@ Public Class MainForm
         ' range, Monthloop stays 0 and no row is treated as belonging to an earlier month.
         For monthRow = rownumber To 60 Step -1
             If WS.Cells(monthRow, col_formula_FinishDateTime).Value IsNot Nothing Then
-                dtNow = Convert.ToDateTime(WS.Cells(monthRow, col_formula_FinishDateTime).Value.ToString)
-                Monthloop = dtNow.Month
+                finishDate = Convert.ToDateTime(WS.Cells(monthRow, col_formula_FinishDateTime).Value.ToString)
+                Monthloop = finishDate.Month
                 Exit For
             End If
         Next
@@ -184,10 +184,10 @@ Public Class MainForm
                 Exit For
             End If
             If WS.Cells(I, col_formula_FinishDateTime).Value IsNot Nothing Then
-                dtNow = Convert.ToDateTime(WS.Cells(I, col_formula_FinishDateTime).Value.ToString)
+                finishDate = Convert.ToDateTime(WS.Cells(I, col_formula_FinishDateTime).Value.ToString)
                 ' Only the month number is compared, never the year. With a reference month of 1,
                 ' a row dated in month 12 is not older.
-                If dtNow.Month < Monthloop Then
+                If finishDate.Month < Monthloop Then
                     WS.Rows(I).Interior.Color = (Aqua)
                     I = I + 1
                     Continue For
