@@ -717,18 +717,16 @@ Public Class MainForm
     ''' the workbook.
     ''' </summary>
     Private Function ZipFiles() As String
-        Dim target As System.IO.Packaging.ZipPackage = Nothing
+        Dim target As System.IO.Packaging.Package = Nothing
         Try
-            Dim compressedFileDirectoryInfo As String = dst
-
             If IO.File.Exists(IO.Path.ChangeExtension(dst, ".zip")) Then
                 IO.File.Delete(IO.Path.ChangeExtension(dst, ".zip"))
             End If
 
 
-            target = DirectCast(System.IO.Packaging.Package.Open(IO.Path.ChangeExtension(dst, ".zip"), IO.FileMode.Create), System.IO.Packaging.ZipPackage)
-            Dim filebyte As Byte() = IO.File.ReadAllBytes(compressedFileDirectoryInfo)
-            Dim uriFile As Uri = System.IO.Packaging.PackUriHelper.CreatePartUri(New Uri(IO.Path.GetFileName(compressedFileDirectoryInfo), UriKind.Relative))
+            target = System.IO.Packaging.Package.Open(IO.Path.ChangeExtension(dst, ".zip"), IO.FileMode.Create)
+            Dim filebyte As Byte() = IO.File.ReadAllBytes(dst)
+            Dim uriFile As Uri = System.IO.Packaging.PackUriHelper.CreatePartUri(New Uri(IO.Path.GetFileName(dst), UriKind.Relative))
             Dim zippart As System.IO.Packaging.PackagePart = target.CreatePart(uriFile, System.Net.Mime.MediaTypeNames.Application.Zip, System.IO.Packaging.CompressionOption.Maximum)
 
             zippart.GetStream().Write(filebyte, 0, filebyte.Length)
